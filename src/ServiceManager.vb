@@ -6,10 +6,11 @@ Imports System.ServiceProcess
 Public Class ServiceManager
 
     ''' <summary>
-    ''' IsServiceRunning looks the service up by this name, and ServiceController throws when
-    ''' reading Status if no service of this name is installed.
+    ''' The name TicketingService gives itself, which IsServiceRunning and frmStartStopService
+    ''' look it up by. ServiceController throws when reading Status if no service of this name is
+    ''' installed.
     ''' </summary>
-    Public Const SERVICE_NAME As String = "PosSyncServer"
+    Public Const SERVICE_NAME As String = "LineQueueTicketingService"
 
     ''' <summary>
     ''' Triggers a process to start this service and stop execution of the current process

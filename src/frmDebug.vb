@@ -2,6 +2,40 @@ Imports System.ServiceProcess
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Formatting
 Imports Newtonsoft.Json.Linq
+Imports Valtatia.Logging
+
+''' <summary>
+''' The debug console: runs the service daemon in this process while it is open and shows the log as
+''' it comes.
+''' </summary>
+Public Class frmDebug
+	Implements ILogListener
+
+	Private m_lqtdDaemon As New LineQueueTicketingDaemon()
+
+	Private Sub frmDebug_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+		Log.AddListener(Me)
+	End Sub
+
+	Private Sub frmDebug_Shown(sender As Object, e As EventArgs) Handles MyBase.Shown
+		m_lqtdDaemon.StartService()
+	End Sub
+
+	Private Sub frmDebug_FormClosed(sender As Object, e As FormClosedEventArgs) Handles MyBase.FormClosed
+		m_lqtdDaemon.StopService()
+		Log.RemoveListener(Me)
+	End Sub
+
+	''' <summary>
+	''' Entries come from the daemon's timer and hub threads too, so they are appended on the UI thread.
+	''' </summary>
+	Private Sub WriteLog(llLevel As LogLevel, strMessage As String, exException As Exception) Implements ILogListener.Write
+		Dim strLine As String = String.Format("{0:HH:mm:ss.fff} [{1}] {2}", Date.Now, llLevel, strMessage)
+		If exException IsNot Nothing Then strLine &= Environment.NewLine & exException.ToString()
+		If IsHandleCreated AndAlso Not IsDisposed Then BeginInvoke(Sub() txtLog.AppendText(strLine & Environment.NewLine))
+	End Sub
+
+End Class
 
 ''' <summary>
 ''' The ticket is fixed by the constructor and cannot be changed.
