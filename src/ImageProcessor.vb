@@ -73,7 +73,8 @@ Public Class ImageProcessor
           intAndMask <<= 1
         End If
 
-        If intAndMask = 0 Then
+        ' Past the last bit of a byte: 0 when shifting right, 256 when shifting left.
+        If intAndMask = 0 OrElse intAndMask = 256 Then
           intAndMask = intAndMaskFirst
           intTargetIndex += 1
         End If
