@@ -24,6 +24,7 @@ Public Class CommandLineTests
 
     <Fact>
     Public Sub BrokenSettingsFileIsReplacedByDefaults()
+        Directory.CreateDirectory(SettingsStore.SettingsPath)
         File.WriteAllText(SettingsStore.SettingsFile, "<Settings><WebServiceBaseUrl>")
         Dim strLog As String = NewLogText(Sub() RunService("-service"))
         Assert.Contains("web service base URL has not been set", strLog)

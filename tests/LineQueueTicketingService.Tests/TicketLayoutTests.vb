@@ -47,6 +47,15 @@ Public Class TicketLayoutTests
     End Sub
 
     <Fact>
+    Public Sub DebugViewTintsTheMargin()
+        Dim tlLayout As TicketLayout = TicketLayout.LoadFromString("<t><div margin=""10""><text>A</text></div></t>")
+        Assert.Equal(Color.White.ToArgb(), tlLayout.Render(300).GetPixel(5, 5).ToArgb())
+        tlLayout.DebugView = True
+        Dim cMargin As Color = tlLayout.Render(300).GetPixel(5, 5)
+        Assert.True(cMargin.R > cMargin.G AndAlso cMargin.G = cMargin.B, cMargin.ToString())
+    End Sub
+
+    <Fact>
     Public Sub GridCellsTakeTheirWidthsAndShareTheRest()
         Dim bmpGrid As Bitmap = Render("<t><grid><row><cell border=""1"" width=""100px""><text /></cell><cell border=""1"" width=""20%""><text /></cell>" &
                                        "<cell border=""1""><text /></cell><cell border=""1""><text /></cell></row></grid></t>")
