@@ -1,5 +1,10 @@
 Public Class FormTests
 
+    Public Sub New()
+        ' The display is opened before a test starts the stand-in.
+        UiHost()
+    End Sub
+
     <Fact>
     Public Sub ConfigOkSavesTheEditAndCancelDoesNot()
         modMain.Settings = New SettingsStore()

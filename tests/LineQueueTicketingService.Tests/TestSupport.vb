@@ -150,7 +150,7 @@ Friend Module TestSupport
     ''' All forms share one UI thread, as in the program: Mono's WinForms posts every Await
     ''' continuation to the thread that made the first control.
     ''' </summary>
-    Private Function UiHost() As Form
+    Public Function UiHost() As Form
         If m_fUiHost Is Nothing Then
             Dim mreReady As New ManualResetEventSlim()
             Dim thUi As New Thread(Sub()
