@@ -11,14 +11,15 @@ Public Class frmStartStopService
 
     Private Async Sub frmStartStopService_Shown(sender As Object, e As EventArgs) Handles MyBase.Shown
         Dim blnStart As Boolean = (Action = ServiceStartStopMode.StartService)
+        Dim strVerb As String = If(blnStart, "start", "stop")
         lblStatus.Text = If(blnStart, "Starting service...", "Stopping service...")
         Try
             ' The wait runs off the UI thread so the form keeps painting.
             Await Task.Run(Sub() ChangeServiceState(blnStart))
             lblStatus.Text = If(blnStart, "Service started.", "Service stopped.")
         Catch ex As Exception
-            Log.LogError($"Failed to {If(blnStart, "start", "stop")} service. {ex.GetType().Name}: {ex.Message}", ex)
-            lblStatus.Text = $"Failed to {If(blnStart, "start", "stop")} service: {ex.Message}"
+            Log.LogError($"Failed to {strVerb} service. {ex.GetType().Name}: {ex.Message}", ex)
+            lblStatus.Text = $"Failed to {strVerb} service: {ex.Message}"
         End Try
         btnClose.Enabled = True
     End Sub

@@ -1,13 +1,18 @@
 Public Class ImageProcessorTests
 
-    <Fact>
-    Public Sub DitheringKeepsTheGreyLevel()
-        Dim ipImage As New ImageProcessor(64, 64)
-        For y As Integer = 0 To 63
-            For x As Integer = 0 To 63
-                ipImage.Pixels(x, y) = 0.25
+    Private Shared Function Filled(intWidth As Integer, intHeight As Integer, sngGrey As Single) As ImageProcessor
+        Dim ipImage As New ImageProcessor(intWidth, intHeight)
+        For y As Integer = 0 To intHeight - 1
+            For x As Integer = 0 To intWidth - 1
+                ipImage.Pixels(x, y) = sngGrey
             Next
         Next
+        Return ipImage
+    End Function
+
+    <Fact>
+    Public Sub DitheringKeepsTheGreyLevel()
+        Dim ipImage As ImageProcessor = Filled(64, 64, 0.25)
         ipImage.DitherPixels()
         Dim lstDots As List(Of Single) = ipImage.Pixels.Cast(Of Single)().ToList()
         Assert.All(lstDots, Sub(sngDot) Assert.True(sngDot = 0 OrElse sngDot = 1))
@@ -22,12 +27,7 @@ Public Class ImageProcessorTests
 
     <Fact>
     Public Sub PrinterBytesPackEachRowToWholeBytes()
-        Dim ipImage As New ImageProcessor(10, 2)
-        For y As Integer = 0 To 1
-            For x As Integer = 0 To 9
-                ipImage.Pixels(x, y) = 1
-            Next
-        Next
+        Dim ipImage As ImageProcessor = Filled(10, 2, 1)
         ipImage.Pixels(0, 0) = 0
         ipImage.Pixels(9, 0) = 0
         ipImage.Pixels(1, 1) = 0
