@@ -182,7 +182,7 @@ Public Class SettingsStore
         If Not fiFile.Directory.Exists Then fiFile.Directory.Create
 
         If fiFile.Exists Then
-            Using fsFile As New FileStream(fiFile.FullName, FileMode.Open)
+            Using fsFile As New FileStream(fiFile.FullName, FileMode.Open, FileAccess.Read)
                 Dim xsSerializer As New XmlSerializer(GetType(SettingsStore))
 
                 ' Elements missing from the file keep the initializer defaults, because

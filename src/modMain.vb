@@ -35,8 +35,12 @@ Module modMain
         Catch ex As Exception
             ' File is inaccessible or invalid. Reset settings
             Settings = New SettingsStore()
-            ' The defaults are written straight back so the next run finds a file it can load.
-            Settings.SaveSettings()
+            ' The defaults are written straight back so the next run finds a file it can load. A
+            ' file that can't be written either leaves this run on the defaults alone.
+            Try
+                Settings.SaveSettings()
+            Catch
+            End Try
             Log.LogWarning("Settings failed to load and have been reset")
         End Try
 
