@@ -430,12 +430,13 @@ Public Class TicketLayout
             End Using
           End Using
           Dim cmxAlphaMatrix As New Imaging.ColorMatrix
-          Dim iaAttribs As New Imaging.ImageAttributes
-          ' Matrix33 scales alpha, so the red, green and blue area map is blended over the ticket
-          ' at 20% opacity.
-          cmxAlphaMatrix.Matrix33 = 0.2!       'Global alpha adjustment
-          iaAttribs.SetColorMatrix(cmxAlphaMatrix, Imaging.ColorMatrixFlag.Default, Imaging.ColorAdjustType.Bitmap)
-          gGraphics.DrawImage(bmpSub, rMargin, 0, 0, bmpSub.Width, bmpSub.Height, GraphicsUnit.Pixel, iaAttribs)
+          Using iaAttribs As New Imaging.ImageAttributes
+            ' Matrix33 scales alpha, so the red, green and blue area map is blended over the ticket
+            ' at 20% opacity.
+            cmxAlphaMatrix.Matrix33 = 0.2!       'Global alpha adjustment
+            iaAttribs.SetColorMatrix(cmxAlphaMatrix, Imaging.ColorMatrixFlag.Default, Imaging.ColorAdjustType.Bitmap)
+            gGraphics.DrawImage(bmpSub, rMargin, 0, 0, bmpSub.Width, bmpSub.Height, GraphicsUnit.Pixel, iaAttribs)
+          End Using
           Using penPen As New Pen(Color.Yellow)
             gGraphics.DrawRectangle(penPen, rMargin)
           End Using
@@ -828,6 +829,7 @@ Public Class TicketLayout
       Dim lpNewParams As LayoutParams = BeginElement(lpParams)
 
       Dim sngHeight As Single
+      Dim sngRoom As Single
       Dim rContent As Rectangle
 
       ' GDI+ needs the stream open while the bitmap is in use, so the stream's Using encloses the
@@ -837,15 +839,17 @@ Public Class TicketLayout
           ' Height is scaled to keep the aspect ratio at the content width. For example, a 200x100
           ' image in a 300-wide area is 150 high.
           sngHeight = CSng(bmpImage.Height / bmpImage.Width * lpNewParams.AreaWidth)
+          ' The room beside the image is the outside width less margin, border and padding on both
+          ' sides, less the content width. For example, outside 400 with width 50% gives area 200
+          ' and a centre offset of 100.
+          sngRoom = lpNewParams.OutsideAreaWidth - (MarginLeft.GetSize(lpParams) + Border + PaddingLeft.GetSize(lpParams) + PaddingRight.GetSize(lpParams) + Border + MarginRight.GetSize(lpParams)) - lpNewParams.AreaWidth
           Select Case Align
             Case StringAlignment.Near
               rContent = New Rectangle(CInt(lpNewParams.AreaStartX), CInt(lpNewParams.AreaStartY), CInt(lpNewParams.AreaWidth), CInt(sngHeight))
             Case StringAlignment.Center
-              ' The offset uses the gap between the outside width and the content width. For
-              ' example, outside 400 with width 50% gives area 200 and a centre offset of 100.
-              rContent = New Rectangle(CInt(lpNewParams.AreaStartX + (lpNewParams.OutsideAreaWidth - lpNewParams.AreaWidth) / 2), CInt(lpNewParams.AreaStartY), CInt(lpNewParams.AreaWidth), CInt(sngHeight))
+              rContent = New Rectangle(CInt(lpNewParams.AreaStartX + sngRoom / 2), CInt(lpNewParams.AreaStartY), CInt(lpNewParams.AreaWidth), CInt(sngHeight))
             Case StringAlignment.Far
-              rContent = New Rectangle(CInt(lpNewParams.AreaStartX + (lpNewParams.OutsideAreaWidth - lpNewParams.AreaWidth)), CInt(lpNewParams.AreaStartY), CInt(lpNewParams.AreaWidth), CInt(sngHeight))
+              rContent = New Rectangle(CInt(lpNewParams.AreaStartX + sngRoom), CInt(lpNewParams.AreaStartY), CInt(lpNewParams.AreaWidth), CInt(sngHeight))
             Case Else
               rContent = New Rectangle(CInt(lpNewParams.AreaStartX), CInt(lpNewParams.AreaStartY), CInt(lpNewParams.AreaWidth), CInt(sngHeight))
           End Select

@@ -70,18 +70,32 @@ Public Class TicketLayoutTests
         Dim tlLayout As TicketLayout = TicketLayout.LoadFromString("<t><img src=""logo.png"" width=""100px"" /></t>")
         Assert.Equal("Image ""logo.png"" not found.", Assert.Throws(Of Exception)(Function() tlLayout.Render(300)).Message)
 
-        AddHandler tlLayout.RequestingImage,
-            Sub(sender, e)
-                Using bmpLogo As New Bitmap(10, 5), msPng As New MemoryStream()
-                    Graphics.FromImage(bmpLogo).Clear(Color.Black)
-                    bmpLogo.Save(msPng, ImageFormat.Png)
-                    If e.ImageName = "logo.png" Then e.Bytes = msPng.ToArray()
-                End Using
-            End Sub
+        AddHandler tlLayout.RequestingImage, AddressOf BlackLogo
         Dim bmpTicket As Bitmap = tlLayout.Render(300)
         ' 10 x 5 scaled to the 100 pixel width keeps its aspect ratio.
         Assert.Equal(50, bmpTicket.Height)
         Assert.True(IsDark(bmpTicket, 50, 25) AndAlso Not IsDark(bmpTicket, 150, 25))
+    End Sub
+
+    <Fact>
+    Public Sub AlignedImagesStayInsideTheirMargins()
+        ' 300 wide less 50 each side leaves 200: centred, the image spans 100 to 200; at the right, 150 to 250.
+        Dim tlCentre As TicketLayout = TicketLayout.LoadFromString("<t><img src=""logo.png"" width=""100px"" align=""center"" margin=""0,50"" /></t>")
+        AddHandler tlCentre.RequestingImage, AddressOf BlackLogo
+        Dim bmpCentre As Bitmap = tlCentre.Render(300)
+        Assert.True(IsDark(bmpCentre, 105, 25) AndAlso Not IsDark(bmpCentre, 205, 25))
+        Dim tlRight As TicketLayout = TicketLayout.LoadFromString("<t><img src=""logo.png"" width=""100px"" align=""right"" margin=""0,50"" /></t>")
+        AddHandler tlRight.RequestingImage, AddressOf BlackLogo
+        Dim bmpRight As Bitmap = tlRight.Render(300)
+        Assert.True(IsDark(bmpRight, 155, 25) AndAlso Not IsDark(bmpRight, 255, 25))
+    End Sub
+
+    Private Shared Sub BlackLogo(sender As Object, e As RequestingImageEventArgs)
+        Using bmpLogo As New Bitmap(10, 5), msPng As New MemoryStream()
+            Graphics.FromImage(bmpLogo).Clear(Color.Black)
+            bmpLogo.Save(msPng, ImageFormat.Png)
+            If e.ImageName = "logo.png" Then e.Bytes = msPng.ToArray()
+        End Using
     End Sub
 
     <Fact>
