@@ -6,7 +6,8 @@ Public Class TicketPrinterDirectSerial
   Private m_spPort As SerialPort
 
   Public Sub New()
-    ' The port stays open for the life of this object and is closed only in OnDisposing.
+    ' The port stays open for the life of this object and is closed in OnDisposing, or here when
+    ' the reset fails, as no caller gets the object to dispose then.
     m_spPort = New SerialPort(Settings.TicketPrinterDirectSerialPort,
                               Settings.TicketPrinterDirectSerialBaud,
                               Settings.TicketPrinterDirectSerialParity,
@@ -22,7 +23,12 @@ Public Class TicketPrinterDirectSerial
 
     m_spPort.Open()
     ' ESC @ resets the printer to its defaults before any image is sent.
-    InitPrinter()
+    Try
+      InitPrinter()
+    Catch
+      m_spPort.Dispose()
+      Throw
+    End Try
   End Sub
 
   Protected Overrides Sub PrintImage(bBitmap As Bitmap)

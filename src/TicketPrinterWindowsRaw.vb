@@ -108,6 +108,8 @@ Public Class TicketPrinterWindowsRaw
   Private Sub Close()
     ' Zeroing the handle makes repeated Close calls a no-op.
     If m_ipHPrinter <> IntPtr.Zero Then
+      ' The page the constructor started is ended before its document.
+      EndPagePrinter(m_ipHPrinter)
       EndDocPrinter(m_ipHPrinter)
       ClosePrinter(m_ipHPrinter)
       m_ipHPrinter = IntPtr.Zero
