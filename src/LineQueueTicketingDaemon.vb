@@ -8,11 +8,12 @@ Imports LineQueueTicketing.API
 Public Class LineQueueTicketingDaemon
 
     ''' <summary>
-    ''' Guards the startup timer field and the attempt-in-progress flag, which the timer's
-    ''' thread-pool Elapsed callbacks and StopService both touch.
+    ''' Guards the startup timer field and the attempt-in-progress and stopped flags, which the
+    ''' timer's thread-pool Elapsed callbacks and StopService both touch.
     ''' </summary>
     Private m_objSyncRoot As New Object
     Private m_blnStarted As Boolean = False
+    Private m_blnStopped As Boolean = False
     Private m_blnStartAttemptInProgress As Boolean = False
     Private WithEvents m_tStartupTimer As Timers.Timer ' Triggers when an attempted startup should be performed
     Private m_tcController As TicketingController
@@ -27,7 +28,9 @@ Public Class LineQueueTicketingDaemon
         ' Stop the startup timer if we have one
         SyncLock m_objSyncRoot
             ' Stopping before disposing means no further ticks start new attempts. Clearing the
-            ' field tells an in-flight attempt there is no timer left to stop.
+            ' field tells an in-flight attempt there is no timer left to stop, and the flag tells it
+            ' to start nothing more.
+            m_blnStopped = True
             If m_tStartupTimer IsNot Nothing Then
                 m_tStartupTimer.Stop()
                 m_tStartupTimer.Dispose()
@@ -96,15 +99,25 @@ Public Class LineQueueTicketingDaemon
         If Await TestWebServiceConnectionAsync() Then
             Log.LogInfo("Connected to web service, starting service daemon")
             ' We can, so let's make sure that the database is up and running
+            Dim tcController As TicketingController
             Try
                 ' Created only after the web service answers. If the constructor throws,
                 ' m_blnStarted stays False and the caller retries later.
-                m_tcController = New TicketingController
+                tcController = New TicketingController
             Catch ex As Exception
                 ' If this fails, then there must be something wrong with the database, so we'll try again
                 Log.LogWarning(String.Format("Failed to start service daemon. {0}: {1}", ex.GetType.Name, ex.Message))
                 Return False
             End Try
+            SyncLock m_objSyncRoot
+                ' If StopService ran while this attempt waited, it could not see this controller,
+                ' so it is released here; otherwise StopService disposes it.
+                If m_blnStopped Then
+                    tcController.Dispose()
+                    Return False
+                End If
+                m_tcController = tcController
+            End SyncLock
             Log.LogInfo("Service daemon started, startup complete")
             m_blnStarted = True
             Return True
@@ -139,6 +152,9 @@ Public Class LineQueueTicketingDaemon
 
         ' Attempt the initial start up
         Log.LogInfo("Attempting immediate start of service daemon")
+        SyncLock m_objSyncRoot
+            m_blnStopped = False
+        End SyncLock
         ' An Async Sub returns to its caller at the first incomplete Await, so whoever calls
         ' StartService is not held up by the connection test.
         If Not Await TryStartAsync() Then
@@ -146,9 +162,12 @@ Public Class LineQueueTicketingDaemon
             Log.LogWarning("Unable to start service daemon. Database may not be contactable yet. Service will retry periodically before starting daemon.")
             SyncLock m_objSyncRoot
                 ' Interval is in milliseconds, so 10000 gives one attempt every 10 seconds.
-                ' AutoReset defaults to True, so the timer keeps firing until it is stopped.
-                m_tStartupTimer = New Timers.Timer(10000)
-                m_tStartupTimer.Start()
+                ' AutoReset defaults to True, so the timer keeps firing until it is stopped. No
+                ' timer is started once StopService has run.
+                If Not m_blnStopped Then
+                    m_tStartupTimer = New Timers.Timer(10000)
+                    m_tStartupTimer.Start()
+                End If
             End SyncLock
         End If
 
