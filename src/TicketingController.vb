@@ -18,10 +18,11 @@ Public Class TicketingController
 
         If Settings.ButtonInputEnable Then
             ' Any exception leaves m_bcButton as Nothing, so no button events arrive, but hub
-            ' printing still works.
+            ' printing still works; the failure is logged.
             Try
                 m_bcButton = New ButtonController(Settings.ButtonInputPort, Settings.ButtonInputDebounceTimeMs)
-            Catch
+            Catch ex As Exception
+                Log.LogError($"Button input disabled. {ex.GetType().Name}: {ex.Message}", ex)
             End Try
         End If
 
