@@ -80,13 +80,14 @@ Public Class TicketLayoutTests
     <Fact>
     Public Sub AlignedImagesStayInsideTheirMargins()
         ' 300 wide less 50 each side leaves 200: centred, the image spans 100 to 200; at the right, 150 to 250.
-        Dim tlCentre As TicketLayout = TicketLayout.LoadFromString("<t><img src=""logo.png"" width=""100px"" align=""center"" margin=""0,50"" /></t>")
-        AddHandler tlCentre.RequestingImage, AddressOf BlackLogo
-        Dim bmpCentre As Bitmap = tlCentre.Render(300)
+        Dim fnRender As Func(Of String, Bitmap) = Function(strAlign)
+                                                      Dim tlLayout As TicketLayout = TicketLayout.LoadFromString($"<t><img src=""logo.png"" width=""100px"" align=""{strAlign}"" margin=""0,50"" /></t>")
+                                                      AddHandler tlLayout.RequestingImage, AddressOf BlackLogo
+                                                      Return tlLayout.Render(300)
+                                                  End Function
+        Dim bmpCentre As Bitmap = fnRender("center")
         Assert.True(IsDark(bmpCentre, 105, 25) AndAlso Not IsDark(bmpCentre, 205, 25))
-        Dim tlRight As TicketLayout = TicketLayout.LoadFromString("<t><img src=""logo.png"" width=""100px"" align=""right"" margin=""0,50"" /></t>")
-        AddHandler tlRight.RequestingImage, AddressOf BlackLogo
-        Dim bmpRight As Bitmap = tlRight.Render(300)
+        Dim bmpRight As Bitmap = fnRender("right")
         Assert.True(IsDark(bmpRight, 155, 25) AndAlso Not IsDark(bmpRight, 255, 25))
     End Sub
 
