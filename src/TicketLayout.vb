@@ -37,7 +37,7 @@ Public Class TicketLayout
   Public Shared Function LoadFromString(ByVal strLayout As String) As TicketLayout
     Dim xdDocument As XDocument
     Dim xrsSettings As New XmlReaderSettings() With {.IgnoreWhitespace = True}
-    Dim rsResult As New TicketLayout()
+    Dim tlResult As New TicketLayout()
 
     Using srsReader As New StringReader(strLayout)
       Using xrsReader As XmlReader = XmlReader.Create(srsReader, xrsSettings)
@@ -45,14 +45,14 @@ Public Class TicketLayout
       End Using
     End Using
 
-    rsResult.LoadLayout(xdDocument)
-    Return rsResult
+    tlResult.LoadLayout(xdDocument)
+    Return tlResult
   End Function
 
   Public Shared Function LoadFromFile(ByVal strFilePath As String) As TicketLayout
     Dim xdDocument As XDocument
     Dim xrsSettings As New XmlReaderSettings() With {.IgnoreWhitespace = True}
-    Dim rsResult As New TicketLayout()
+    Dim tlResult As New TicketLayout()
 
     ' A missing file gives Nothing. Malformed XML still throws from XDocument.Load.
     If Not File.Exists(strFilePath) Then
@@ -65,14 +65,14 @@ Public Class TicketLayout
       End Using
     End Using
 
-    rsResult.LoadLayout(xdDocument)
-    Return rsResult
+    tlResult.LoadLayout(xdDocument)
+    Return tlResult
   End Function
 
   Public Shared Function LoadFromResource(ByVal strResourceName As String) As TicketLayout
     Dim xdDocument As XDocument
     Dim xrsSettings As New XmlReaderSettings() With {.IgnoreWhitespace = True}
-    Dim rsResult As New TicketLayout()
+    Dim tlResult As New TicketLayout()
 
     ' The resource name is prefixed with this class's namespace, so pass only the part after it.
     Using srsReader As Stream = Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream(GetType(TicketLayout).Namespace & "." & strResourceName)
@@ -85,8 +85,8 @@ Public Class TicketLayout
       End Using
     End Using
 
-    rsResult.LoadLayout(xdDocument)
-    Return rsResult
+    tlResult.LoadLayout(xdDocument)
+    Return tlResult
   End Function
 
   Public Function Render(ByVal sngWidth As Single) As Bitmap
@@ -130,7 +130,7 @@ Public Class TicketLayout
     For Each xnNode As XNode In xdDocument.Root.Nodes
       If TypeOf xnNode Is XElement Then
         m_lstElements.Add(LayoutElement.Load(CType(xnNode, XElement)))
-      ElseIf TypeOf xnNode Is XText AndAlso CType(xnNode, XText).Value.Trim(Chr(32), Chr(9), Chr(13), Chr(10)).Length > 0 Then
+      ElseIf TypeOf xnNode Is XText AndAlso CType(xnNode, XText).Value.Trim(" "c, ControlChars.Tab, ControlChars.Cr, ControlChars.Lf).Length > 0 Then
         m_lstElements.Add(New LayoutText(CType(xnNode, XText).Value))
       End If
     Next
@@ -425,8 +425,8 @@ Public Class TicketLayout
             Using brGreen As New SolidBrush(Color.FromArgb(0, 255, 0))
               gSub.FillRectangle(brGreen, New Rectangle(rPadding.X - rMargin.X, rPadding.Y - rMargin.Y, rPadding.Width, rPadding.Height))
             End Using
-            Using brGreen As New SolidBrush(Color.FromArgb(0, 0, 255))
-              gSub.FillRectangle(brGreen, New Rectangle(rContent.X - rMargin.X, rContent.Y - rMargin.Y, rContent.Width, rContent.Height))
+            Using brBlue As New SolidBrush(Color.FromArgb(0, 0, 255))
+              gSub.FillRectangle(brBlue, New Rectangle(rContent.X - rMargin.X, rContent.Y - rMargin.Y, rContent.Width, rContent.Height))
             End Using
           End Using
           Dim cmxAlphaMatrix As New Imaging.ColorMatrix
@@ -675,8 +675,8 @@ Public Class TicketLayout
 
       Dim lpNewParams As LayoutParams = BeginElement(lpParams)
 
-      For Each lmcEntry As LayoutTextEntry In m_lstContent
-        sbText.Append(lmcEntry.GetText(dicSource))
+      For Each lteEntry As LayoutTextEntry In m_lstContent
+        sbText.Append(lteEntry.GetText(dicSource))
       Next
       strText = sbText.ToString()
 
@@ -1013,9 +1013,6 @@ Public Class TicketLayout
       Dim sngBorderY As Single
       Dim sngBorderWidth As Single
       Dim sngBorderHeight As Single
-      Dim intOverallWidth As Integer
-
-      Dim lpNewParams As LayoutParams = BeginElement(lpParams)
 
       For i As Integer = 0 To m_lstCells.Count - 1
         Dim lgcCell As LayoutGridCell = m_lstCells(i)
@@ -1024,9 +1021,8 @@ Public Class TicketLayout
         sngBorderHeight = sngElementHeight + (PaddingTop.GetSize(lpParams) + Border * 2 + PaddingBottom.GetSize(lpParams))
         ' Every cell but the last is widened by one pixel, so neighbouring borders overlap and
         ' share a single line.
-        sngBorderWidth = lstCellWidth(i) - (lgcCell.MarginLeft.GetSize(lpParams) + lgcCell.MarginRight.GetSize(lpParams)) + CInt(If(i < (m_lstCells.Count - 1), 1, 0))
+        sngBorderWidth = lstCellWidth(i) - (lgcCell.MarginLeft.GetSize(lpParams) + lgcCell.MarginRight.GetSize(lpParams)) + If(i < m_lstCells.Count - 1, 1, 0)
         DrawBorder(gGraphics, New Rectangle(CInt(sngBorderX), CInt(sngBorderY), CInt(sngBorderWidth), CInt(sngBorderHeight)), lgcCell.Border)
-        intOverallWidth = CInt(intOverallWidth + sngBorderWidth)
       Next
 
     End Sub
