@@ -131,8 +131,8 @@ Public Class ImageProcessor
     Return 0.2126 * sngR + 0.7152 * sngG + 0.0722 * sngB
   End Function
 
-  Private Shared Function Threshold(sngGrey As Byte, sngThreshold As Single) As Single
-    If sngGrey < sngThreshold Then Return 0
+  Private Shared Function Threshold(bytGrey As Byte, sngThreshold As Single) As Single
+    If bytGrey < sngThreshold Then Return 0
     Return 1
   End Function
 

@@ -50,7 +50,7 @@ Public Class LineQueueTicketingDaemon
     ''' </summary>
     ''' <param name="sender">The event sender</param>
     ''' <param name="e">Event arguments</param>
-    Private Async Sub m_tPeriodicTimer_Elapsed(sender As Object, e As System.Timers.ElapsedEventArgs) Handles m_tStartupTimer.Elapsed
+    Private Async Sub m_tStartupTimer_Elapsed(sender As Object, e As System.Timers.ElapsedEventArgs) Handles m_tStartupTimer.Elapsed
         ' Check if we can start the daemon yet
         ' The purpose of this is to handle chicken-and-egg service startup scenarios where
         ' the database is not yet contactable at time of service startup, and cannot subscribe to events

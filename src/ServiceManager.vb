@@ -63,12 +63,12 @@ Public Class ServiceManager
         If IsAdministrator() Then
 
             ' We're admin, so stop it directly
-            Using fStartService As New frmStartStopService()
-                fStartService.Action = ServiceStartStopMode.StopService
+            Using fStopService As New frmStartStopService()
+                fStopService.Action = ServiceStartStopMode.StopService
                 If fOwner IsNot Nothing Then
-                    fStartService.ShowDialog(fOwner)
+                    fStopService.ShowDialog(fOwner)
                 Else
-                    Application.Run(fStartService)
+                    Application.Run(fStopService)
                 End If
             End Using
 

@@ -27,10 +27,10 @@ Public Module modAssemblyInfo
             ' If there is at least one Product attribute
             If attributes.Length > 0 Then
                 ' Select the first one
-                Dim aaList As AssemblyProductAttribute = CType(attributes(0), AssemblyProductAttribute)
+                Dim productAttribute As AssemblyProductAttribute = CType(attributes(0), AssemblyProductAttribute)
                 ' If it is not an empty string, return it
-                If aaList.Product <> "" Then
-                    Return aaList.Product
+                If productAttribute.Product <> "" Then
+                    Return productAttribute.Product
                 End If
             End If
             ' If there was no Product attribute, or if the Product attribute was the empty string, return the .exe name
