@@ -59,8 +59,8 @@ Public Class TicketLayout
       Return Nothing
     End If
 
-    Using srsReader As New FileStream(strFilePath, FileMode.Open, FileAccess.Read, FileShare.Read)
-      Using xrsReader As XmlReader = XmlReader.Create(srsReader, xrsSettings)
+    Using fsReader As New FileStream(strFilePath, FileMode.Open, FileAccess.Read, FileShare.Read)
+      Using xrsReader As XmlReader = XmlReader.Create(fsReader, xrsSettings)
         xdDocument = XDocument.Load(xrsReader)
       End Using
     End Using
@@ -75,12 +75,12 @@ Public Class TicketLayout
     Dim tlResult As New TicketLayout()
 
     ' The resource name is prefixed with this class's namespace, so pass only the part after it.
-    Using srsReader As Stream = Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream(GetType(TicketLayout).Namespace & "." & strResourceName)
+    Using stmReader As Stream = Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream(GetType(TicketLayout).Namespace & "." & strResourceName)
       ' A missing resource returns Nothing rather than throwing, as a missing file does in
       ' LoadFromFile.
-      If srsReader Is Nothing Then Return Nothing
+      If stmReader Is Nothing Then Return Nothing
 
-      Using xrsReader As XmlReader = XmlReader.Create(srsReader, xrsSettings)
+      Using xrsReader As XmlReader = XmlReader.Create(stmReader, xrsSettings)
         xdDocument = XDocument.Load(xrsReader)
       End Using
     End Using
